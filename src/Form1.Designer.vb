@@ -89,6 +89,7 @@ Partial Class Form1
         Me.ClientSize = New System.Drawing.Size(227, 108)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "Form1"
+        Me.ShowInTaskbar = False
         Me.Text = "AutoCleanup 1.0 by Jordan Sample"
         Me.ContextMenuStrip1.ResumeLayout(False)
         Me.ResumeLayout(False)
