@@ -5,7 +5,7 @@ Public Class Form1
     'Default config file in the same directory as the .exe, in human (easy to understand) format.
     'CleanerConfig.ini holds HowOftenToRunHours=<hours>, the number of hours between cleanups.
 
-    Dim sCleanupInternalFileName = "CleanerConfig.ini"
+    Dim sCleanupInternalFileName = Path.Combine(Application.StartupPath, "CleanerConfig.ini")
     Dim sCleanupInternal 'stores the number of hours between cleanups
     Dim fNotifications = 1 '1 is Enabled, 0 is Disabled
 
@@ -24,7 +24,7 @@ Public Class Form1
         If InStr(1, Application.ExecutablePath, Environment.GetEnvironmentVariable("HOMEPATH"), CompareMethod.Text) Then
             MsgBox("You are attempting to run this application directly from the internet (from your downloads folder). I strongly suggest moving it to a permanent location")
         End If
-        ' The relative file name resolves against the current working directory.
+        ' The file is looked up beside the executable, whatever the working directory.
         If My.Computer.FileSystem.FileExists(sCleanupInternalFileName) Then
             sCleanupInternal = My.Computer.FileSystem.ReadAllText(sCleanupInternalFileName)
         Else

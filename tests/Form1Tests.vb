@@ -18,6 +18,8 @@ Public Class Form1Tests
     Private ReadOnly temp As String = Path.Combine(scratch, "Temp")
     Private ReadOnly windowsTemp As String = Path.Combine(scratch, "Windows", "temp")
     Private ReadOnly originalFolder As String = Environment.CurrentDirectory
+    ' Form1 keeps its config beside the executable, here the test host, not in the working folder.
+    Private ReadOnly config As String = Path.Combine(Application.StartupPath, "CleanerConfig.ini")
     Private ReadOnly messages As New List(Of String)
     Private WithEvents closer As New Timer With {.Interval = 20}
     Private form As Form1
@@ -30,6 +32,7 @@ Public Class Form1Tests
         Environment.SetEnvironmentVariable("Windir", Path.Combine(scratch, "Windows"))
         Environment.SetEnvironmentVariable("HOMEPATH", Path.Combine(scratch, "Profile"))
         Environment.CurrentDirectory = Path.Combine(scratch, "work")
+        RemoveConfig()
         Registry.CurrentUser.DeleteSubKeyTree("Software\TempCleaner", False)
         Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run").DeleteValue("TempCleaner", False)
         ' MsgBox is modal: this timer ticks inside its loop, notes the message and closes it.
@@ -47,6 +50,12 @@ Public Class Form1Tests
         Application.DoEvents()
         Environment.CurrentDirectory = originalFolder
         Directory.Delete(scratch, True)
+        RemoveConfig()
+    End Sub
+
+    Private Sub RemoveConfig()
+        If Directory.Exists(config) Then Directory.Delete(config)
+        File.Delete(config)
     End Sub
 
     Private Shared Sub Fill(folder As String)
@@ -85,9 +94,9 @@ Public Class Form1Tests
         Registry.SetValue(Key, "AutoStart", 1)
         Dim before = Now.AddSeconds(-1)
         Start()
-        Dim config = File.ReadAllText("CleanerConfig.ini")
-        Assert.StartsWith("HowOftenToRunHours (INTEGER) - How often to sort and clean the files.", config)
-        Assert.EndsWith("HowOftenToRunHours=168" & Environment.NewLine, config)
+        Dim text = File.ReadAllText(config)
+        Assert.StartsWith("HowOftenToRunHours (INTEGER) - How often to sort and clean the files.", text)
+        Assert.EndsWith("HowOftenToRunHours=168" & Environment.NewLine, text)
         Assert.Equal({Announcement}, messages)
         AssertEmptied()
         Assert.InRange(CDate(Registry.GetValue(Key, "LastCleanup", Nothing)), before, Now)
@@ -97,7 +106,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub AConfigOfOneHourIsAnnouncedInTheSingular()
-        File.WriteAllText("CleanerConfig.ini", "HowOftenToRunHours=1")
+        File.WriteAllText(config, "HowOftenToRunHours=1")
         Start()
         Assert.Equal({"Performing cleanup. Will perform subsequent cleanup every 1 hour."}, messages)
         Assert.Equal("Auto-start Upon System Startup", form.AutoStart.Text)
@@ -113,7 +122,7 @@ Public Class Form1Tests
         Assert.StartsWith("You are attempting to run this application from your TEMP folder", Assert.Single(messages))
         Assert.True(Directory.Exists(Path.Combine(inside, "kept")))
         Assert.True(File.Exists(Path.Combine(windowsTemp, "file.tmp")))
-        Assert.False(File.Exists("CleanerConfig.ini"))
+        Assert.False(File.Exists(config))
         Assert.True(form.IsDisposed)
     End Sub
 
@@ -129,12 +138,12 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub AConfigWithoutTheKeyIsReportedAndTheDefaultIsAppendedAndUsed()
-        File.WriteAllText("CleanerConfig.ini", "something else" & Environment.NewLine)
+        File.WriteAllText(config, "something else" & Environment.NewLine)
         Start()
         Assert.Equal({"Error! Configuration file invalid. Reverting to default cleanup every 24 hours.", Announcement}, messages)
-        Dim config = File.ReadAllText("CleanerConfig.ini")
-        Assert.StartsWith("something else" & Environment.NewLine & "HowOftenToRunHours (INTEGER)", config)
-        Assert.EndsWith("HowOftenToRunHours=168" & Environment.NewLine, config)
+        Dim text = File.ReadAllText(config)
+        Assert.StartsWith("something else" & Environment.NewLine & "HowOftenToRunHours (INTEGER)", text)
+        Assert.EndsWith("HowOftenToRunHours=168" & Environment.NewLine, text)
     End Sub
 
     <Fact>
@@ -209,11 +218,11 @@ Public Class Form1Tests
     <Fact>
     Public Sub CreateDefaultConfigWritesTheDefaultOrSaysSoAndEnds()
         Start()
-        File.Delete("CleanerConfig.ini")
+        File.Delete(config)
         Assert.Equal("Success", form.fCreateDefaultConfig())
-        Assert.EndsWith("HowOftenToRunHours=168" & Environment.NewLine, File.ReadAllText("CleanerConfig.ini"))
-        File.Delete("CleanerConfig.ini")
-        Directory.CreateDirectory("CleanerConfig.ini")
+        Assert.EndsWith("HowOftenToRunHours=168" & Environment.NewLine, File.ReadAllText(config))
+        File.Delete(config)
+        Directory.CreateDirectory(config)
         Assert.Equal("Fail", form.fCreateDefaultConfig())
         Assert.StartsWith("Error! Could not create default configuration file.", messages.Last())
         Assert.True(form.IsDisposed)
