@@ -164,7 +164,12 @@ Public Class Form1
         'clean the windows base temp directory. Only works if admin.
 
         'enumerate folders
-        saTempFolders = Directory.GetDirectories(Environment.GetEnvironmentVariable("Windir") & "\temp")
+        ' A user who may not even list this folder leaves it as it is, and the cleanup ends here.
+        Try
+            saTempFolders = Directory.GetDirectories(Environment.GetEnvironmentVariable("Windir") & "\temp")
+        Catch ex As UnauthorizedAccessException
+            Exit Sub
+        End Try
         ' Deletes here succeed only with administrator rights. Any failure is ignored.
         For Each sTempFolder In saTempFolders
             Try

@@ -81,6 +81,10 @@ Public Class Form1Tests
         Assert.Empty(Directory.EnumerateFileSystemEntries(windowsTemp))
     End Sub
 
+    ' For a case run as an ordinary user: to root, no permission denies anything.
+    Private Declare Function seteuid Lib "libc" (uid As Integer) As Integer
+    Private Declare Function chmod Lib "libc" (path As String, mode As Integer) As Integer
+
     Private Shared Sub Pump(milliseconds As Integer)
         Dim until = Now.AddMilliseconds(milliseconds)
         Do While Now < until
@@ -153,6 +157,16 @@ Public Class Form1Tests
         Fill(windowsTemp)
         form.CleanupNow.PerformClick()
         AssertEmptied()
+        ' A user who may not list Windir\temp: the cleanup leaves it, and nothing is thrown.
+        Fill(windowsTemp)
+        chmod(windowsTemp, 0)
+        seteuid(65534)
+        Try
+            form.CleanupNow.PerformClick()
+        Finally
+            seteuid(0)
+        End Try
+        Assert.True(File.Exists(Path.Combine(windowsTemp, "file.tmp")))
     End Sub
 
     <Fact>
