@@ -34,8 +34,8 @@ Public Class Form1
         If InStr(sCleanupInternal, "HowOftenToRunHours") = 0 Then
             'Handle corrupt configuration file reads, revert to defaults
             MsgBox("Error! Configuration file invalid. Reverting to default cleanup every 24 hours.")
-            ' The writer opens in append mode, so the default text is added after any existing
-            ' file content. The value used from here on comes from the resource either way.
+            ' The default text replaces the file's content. The value used from here on comes from
+            ' the resource either way.
             fCreateDefaultConfig()
         End If
         ' Keeps everything after the first "=" in the text, so no other "=" may come before the
@@ -83,7 +83,7 @@ Public Class Form1
         sCleanupInternal = My.Resources.Defaultconfig
         Dim fWriteConfigTempHandle As StreamWriter
         Try
-            fWriteConfigTempHandle = My.Computer.FileSystem.OpenTextFileWriter(sCleanupInternalFileName, True)
+            fWriteConfigTempHandle = My.Computer.FileSystem.OpenTextFileWriter(sCleanupInternalFileName, False)
             fWriteConfigTempHandle.WriteLine(sCleanupInternal)
             fWriteConfigTempHandle.Close()
             fCreateDefaultConfig = "Success"

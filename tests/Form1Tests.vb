@@ -141,12 +141,12 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub AConfigWithoutTheKeyIsReportedAndTheDefaultIsAppendedAndUsed()
+    Public Sub AConfigWithoutTheKeyIsReportedAndReplacedByTheDefault()
         File.WriteAllText(config, "something else" & Environment.NewLine)
         Start()
         Assert.Equal({"Error! Configuration file invalid. Reverting to default cleanup every 24 hours.", Announcement}, messages)
         Dim text = File.ReadAllText(config)
-        Assert.StartsWith("something else" & Environment.NewLine & "HowOftenToRunHours (INTEGER)", text)
+        Assert.StartsWith("HowOftenToRunHours (INTEGER)", text)
         Assert.EndsWith("HowOftenToRunHours=168" & Environment.NewLine, text)
     End Sub
 
