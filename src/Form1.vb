@@ -28,7 +28,7 @@ Public Class Form1
         If My.Computer.FileSystem.FileExists(sCleanupInternalFileName) Then
             sCleanupInternal = My.Computer.FileSystem.ReadAllText(sCleanupInternalFileName)
         Else
-            fCreateDefaultConfig()
+            If fCreateDefaultConfig() = "Fail" Then Exit Sub
         End If
         ' InStr returns 0 when the key is missing, and that includes an empty file.
         If InStr(sCleanupInternal, "HowOftenToRunHours") = 0 Then
@@ -36,7 +36,7 @@ Public Class Form1
             MsgBox("Error! Configuration file invalid. Reverting to default cleanup every 24 hours.")
             ' The default text replaces the file's content. The value used from here on comes from
             ' the resource either way.
-            fCreateDefaultConfig()
+            If fCreateDefaultConfig() = "Fail" Then Exit Sub
         End If
         ' Keeps everything after the first "=" in the text, so no other "=" may come before the
         ' HowOftenToRunHours setting.
@@ -90,7 +90,7 @@ Public Class Form1
         Catch ex As Exception
             MsgBox("Error! Could not create default configuration file. You might be running this program from a read-only media, or without write permissions. Please try running this from another folder, or as an administrator.")
             fCreateDefaultConfig = "Fail"
-            ' Exit does not end the calling Load handler, which keeps running after this returns.
+            ' Exit does not end the calling Load handler, so Load exits on "Fail" itself.
             Application.Exit()
         End Try
     End Function
