@@ -216,12 +216,16 @@ Public Class Form1
 
     Private Sub AutoStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AutoStart.Click
         If fStartWithWindows = 1 Then
-            My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True).DeleteValue("TempCleaner")
+            Using rkRun As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
+                rkRun.DeleteValue("TempCleaner", False)
+            End Using
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TempCleaner", "AutoStart", 0) 'Only to be used if needed later for more refined purposes (time exact between cleanups, etc)
             AutoStart.Text = "Auto-start Upon System Startup"
             fStartWithWindows = 0
         Else
-            My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True).SetValue("TempCleaner", Application.ExecutablePath)
+            Using rkRun As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
+                rkRun.SetValue("TempCleaner", Application.ExecutablePath)
+            End Using
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TempCleaner", "AutoStart", 1) 'Only to be used if needed later for more refined purposes (time exact between cleanups, etc)
             AutoStart.Text = "Disable Auto-Start Upon System Startup"
             fStartWithWindows = 1
