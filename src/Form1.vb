@@ -5,8 +5,8 @@ Public Class Form1
     'Default config file in the same directory as the .exe, in human (easy to understand) format.
     'CleanerConfig.ini holds HowOftenToRunHours=<hours>, the number of hours between cleanups.
 
-    Dim sCleanupInternalFileName = Path.Combine(Application.StartupPath, "CleanerConfig.ini")
-    Dim sCleanupInternal 'stores the number of hours between cleanups
+    Dim sCleanupIntervalFileName = Path.Combine(Application.StartupPath, "CleanerConfig.ini")
+    Dim sCleanupInterval 'stores the number of hours between cleanups
     Dim fNotifications = 1 '1 is Enabled, 0 is Disabled
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -25,13 +25,13 @@ Public Class Form1
             MsgBox("You are attempting to run this application directly from the internet (from your downloads folder). I strongly suggest moving it to a permanent location")
         End If
         ' The file is looked up beside the executable, whatever the working directory.
-        If My.Computer.FileSystem.FileExists(sCleanupInternalFileName) Then
-            sCleanupInternal = My.Computer.FileSystem.ReadAllText(sCleanupInternalFileName)
+        If My.Computer.FileSystem.FileExists(sCleanupIntervalFileName) Then
+            sCleanupInterval = My.Computer.FileSystem.ReadAllText(sCleanupIntervalFileName)
         Else
             If fCreateDefaultConfig() = "Fail" Then Exit Sub
         End If
         ' InStr returns 0 when the key is missing, and that includes an empty file.
-        If InStr(sCleanupInternal, "HowOftenToRunHours") = 0 Then
+        If InStr(sCleanupInterval, "HowOftenToRunHours") = 0 Then
             'Handle corrupt configuration file reads, revert to defaults
             MsgBox("Error! Configuration file invalid. Reverting to default cleanup every 24 hours.")
             ' The default text replaces the file's content. The value used from here on comes from
@@ -40,21 +40,21 @@ Public Class Form1
         End If
         ' Keeps everything after the first "=" in the text, so no other "=" may come before the
         ' HowOftenToRunHours setting.
-        sCleanupInternal = Mid(sCleanupInternal, InStr(sCleanupInternal, "=") + 1)
+        sCleanupInterval = Mid(sCleanupInterval, InStr(sCleanupInterval, "=") + 1)
         Me.Visible = False 'invisible
         NotifyIcon1.Visible = True
         Opacity = 0 'run in the background with an invisible window
         ShowInTaskbar = False 'no taskbar
         ' The string is compared as a number here, only to choose singular or plural wording.
-        If sCleanupInternal = 1 Then
-            MsgBox("Performing cleanup. Will perform subsequent cleanup every " & sCleanupInternal & " hour.")
+        If sCleanupInterval = 1 Then
+            MsgBox("Performing cleanup. Will perform subsequent cleanup every " & sCleanupInterval & " hour.")
         Else
-            MsgBox("Performing cleanup. Will perform subsequent cleanup every " & sCleanupInternal & " hours.")
+            MsgBox("Performing cleanup. Will perform subsequent cleanup every " & sCleanupInterval & " hours.")
         End If
         fCleanup()
         'convert the hours that the user wants to cleanup on, into seconds
-        sCleanupInternal = sCleanupInternal * 60
-        sCleanupInternal = sCleanupInternal * 60
+        sCleanupInterval = sCleanupInterval * 60
+        sCleanupInterval = sCleanupInterval * 60
         Dim dLastCleanup As Date = Now
         Try
             ' LastCleanup must be written before Timer1 is enabled, because each tick reads it
@@ -77,14 +77,14 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Sets sCleanupInternal to the default config text and returns "Success" or "Fail".
+    ''' Sets sCleanupInterval to the default config text and returns "Success" or "Fail".
     ''' </summary>
     Public Function fCreateDefaultConfig()
-        sCleanupInternal = My.Resources.Defaultconfig
+        sCleanupInterval = My.Resources.Defaultconfig
         Dim fWriteConfigTempHandle As StreamWriter
         Try
-            fWriteConfigTempHandle = My.Computer.FileSystem.OpenTextFileWriter(sCleanupInternalFileName, False)
-            fWriteConfigTempHandle.WriteLine(sCleanupInternal)
+            fWriteConfigTempHandle = My.Computer.FileSystem.OpenTextFileWriter(sCleanupIntervalFileName, False)
+            fWriteConfigTempHandle.WriteLine(sCleanupInterval)
             fWriteConfigTempHandle.Close()
             fCreateDefaultConfig = "Success"
         Catch ex As Exception
@@ -115,7 +115,7 @@ Public Class Form1
         Dim dOldTime = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\TempCleaner", "LastCleanup", Nothing)
         ' Both sides are in seconds. With Timer1 ticking every 10 seconds, a cleanup starts at
         ' most about 10 seconds after the interval passes.
-        If DateDiff(DateInterval.Second, CDate(dOldTime), dNow) > sCleanupInternal Then
+        If DateDiff(DateInterval.Second, CDate(dOldTime), dNow) > sCleanupInterval Then
             fCleanup()
             ' The stamp is taken after the cleanup finishes, so the next interval counts from the
             ' end of this run.
