@@ -97,7 +97,7 @@ Public Class Form1
 
     'Handle the Exit menu item
 
-    Private Sub ToolStripMenuItem4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExitTSM.Click
+    Private Sub ExitTSM_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExitTSM.Click
         Application.Exit()
     End Sub
 
