@@ -55,11 +55,10 @@ Public Class Form1
         'convert the hours that the user wants to cleanup on, into seconds
         sCleanupInterval = sCleanupInterval * 60
         sCleanupInterval = sCleanupInterval * 60
-        Dim dLastCleanup As Date = Now
         Try
             ' LastCleanup must be written before Timer1 is enabled, because each tick reads it
             ' back from the registry.
-            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TempCleaner", "LastCleanup", dLastCleanup) 'Only to be used if needed later for more refined purposes (time exact between cleanups, etc)
+            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\TempCleaner", "LastCleanup", Now) 'Only to be used if needed later for more refined purposes (time exact between cleanups, etc)
         Catch ex As Exception
             MsgBox("Unable to set registry key. Please run the program with the appropriate permissions and from a location that's not restricted (such as over the network)")
         End Try
@@ -110,12 +109,10 @@ Public Class Form1
         Else
             DisableNotification.Text = "Enable Balloon Notifications"
         End If
-        Dim dNow As Date
-        dNow = Now
         Dim dOldTime = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\TempCleaner", "LastCleanup", Nothing)
         ' Both sides are in seconds. With Timer1 ticking every 10 seconds, a cleanup starts at
         ' most about 10 seconds after the interval passes.
-        If DateDiff(DateInterval.Second, CDate(dOldTime), dNow) > sCleanupInterval Then
+        If DateDiff(DateInterval.Second, CDate(dOldTime), Now) > sCleanupInterval Then
             fCleanup()
             ' The stamp is taken after the cleanup finishes, so the next interval counts from the
             ' end of this run.
